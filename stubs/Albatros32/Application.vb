@@ -13,6 +13,7 @@ Public Class Application
 
     ' Fails when Albatros32.xml is missing, as the real server fails when it cannot start.
     Public Sub New()
+        m_document.PreserveWhitespace = True
         m_document.Load(m_fileName)
     End Sub
 
