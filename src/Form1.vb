@@ -224,6 +224,8 @@ Public Class Form1
             Select Case xmlr.NodeType
 
                 Case XmlNodeType.Element
+                    ' An element with empty text has no Text node: its value starts empty.
+                    s = ""
                     Dim transition As Integer = 0
                     Select Case xmlr.Name
                         Case "timer"

@@ -47,7 +47,7 @@ Public Class Form1Tests
             Next
         Next
         Dim vars As New Dictionary(Of String, Object) From {
-            {"3.M1.N", "12.5"}, {"3.M1.V", New Object() {"a", "b", "c"}}, {"3.G.M2.X", matrix}}
+            {"3.M1.N", "12.5"}, {"3.M1.S", ""}, {"3.M1.V", New Object() {"a", "", "c"}}, {"3.G.M2.X", matrix}}
         Dim timers As New Dictionary(Of String, Double) From {{"3.M1.T", 1.5}}
         Dim counters As New Dictionary(Of String, Integer) From {{"3.M1.C", 42}}
 
@@ -62,7 +62,8 @@ Public Class Form1Tests
             Assert.Equal(counters, counters2)
             Assert.Equal(vars.Keys, vars2.Keys)
             Assert.Equal("12.5", vars2("3.M1.N"))
-            Assert.Equal(New Object() {"a", "b", "c"}, vars2("3.M1.V"))
+            Assert.Equal("", vars2("3.M1.S"))
+            Assert.Equal(New Object() {"a", "", "c"}, vars2("3.M1.V"))
             Assert.Equal(matrix, vars2("3.G.M2.X"))
         End Using
     End Sub
