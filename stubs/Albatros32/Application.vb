@@ -58,15 +58,12 @@ Public Class Application
 
 End Class
 
+' A device, which enumerates its groups.
 Public Class Device
-    Implements IEnumerable
-
-    Private ReadOnly m_server As Application
-    Private ReadOnly m_element As XmlElement
+    Inherits Folder
 
     Friend Sub New(ByVal server As Application, ByVal element As XmlElement)
-        m_server = server
-        m_element = element
+        MyBase.New(server, element)
     End Sub
 
     Public ReadOnly Property Address As Integer
@@ -81,11 +78,6 @@ Public Class Device
         End Get
     End Property
 
-    ' Enumerates the groups.
-    Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-        Return New Folder(m_server, m_element).GetEnumerator()
-    End Function
-
 End Class
 
 ' A group, which enumerates its modules, or a module, which enumerates its variables.
@@ -93,7 +85,7 @@ Public Class Folder
     Implements IEnumerable
 
     Private ReadOnly m_server As Application
-    Private ReadOnly m_element As XmlElement
+    Protected ReadOnly m_element As XmlElement
 
     Friend Sub New(ByVal server As Application, ByVal element As XmlElement)
         m_server = server
