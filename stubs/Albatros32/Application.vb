@@ -146,11 +146,11 @@ Public Class Variable
     End Property
 
     Public Function GetColumnsInfo() As String()
-        Dim info(Columns - 1) As String
-        For c As Integer = 0 To Columns - 1
-            info(c) = m_element.SelectNodes("column")(c).InnerText
+        Dim info As New List(Of String)
+        For Each column As XmlNode In m_element.SelectNodes("column")
+            info.Add(column.InnerText)
         Next
-        Return info
+        Return info.ToArray()
     End Function
 
     ' The value at the first row and column.
@@ -201,7 +201,7 @@ Public Class Variable
 
     Private Function GetCell(ByVal row As Integer, ByVal column As Integer) As Object
         Dim text As String = Cell(row, column).InnerText
-        Select Case GetColumnsInfo()(column)(0)
+        Select Case m_element.SelectNodes("column")(column).InnerText(0)
             Case "A"c, "B"c
                 Return XmlConvert.ToInt32(text)
             Case "C"c
