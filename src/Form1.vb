@@ -53,7 +53,15 @@ Public Class Form1
 
         Me.Cursor = Cursors.WaitCursor
         ' Legge i valori memorizzati nel file XML su disco
-        ReadValuesFromXml(vars, timers, counters)
+        Try
+            ReadValuesFromXml(vars, timers, counters)
+        Catch ex As Exception
+            ' A missing or unreadable file restores nothing.
+            Me.Cursor = Cursors.Default
+            MessageBox.Show("Failed to read the global variables from disk." & Environment.NewLine & ex.Message, _
+                            Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Return
+        End Try
         ' Effettua il restore: scrive i valori memorizzati nel database PLC
         WriteAllVariables(vars, timers, counters)
         Me.Cursor = Cursors.Default

@@ -97,6 +97,21 @@ Public Class Form1Tests
     Public Sub RestoreWritesTheSavedValuesBackAndSkipsUnknownNames()
         File.WriteAllText("Albatros32.xml", Database)
         Using form As New Form1
+            ' Without a backup file, Restore shows a message (closed here when it opens) and writes nothing.
+            Dim closed As Integer = 0
+            Using closer As New Windows.Forms.Timer With {.Interval = 200, .Enabled = True}
+                AddHandler closer.Tick, Sub()
+                                            For Each box As Windows.Forms.Form In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form).ToList()
+                                                box.Close()
+                                                closed += 1
+                                            Next
+                                        End Sub
+                CallPrivate(form, "BtnRestore_Click", Nothing, EventArgs.Empty)
+            End Using
+            Assert.Equal(1, closed)
+            Assert.Equal(Windows.Forms.Cursors.Default, form.Cursor)
+            Assert.Equal(Database, File.ReadAllText("Albatros32.xml"))
+
             Dim vars As New Dictionary(Of String, Object)
             Dim timers As New Dictionary(Of String, Double)
             Dim counters As New Dictionary(Of String, Integer)
