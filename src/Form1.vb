@@ -296,9 +296,9 @@ Public Class Form1
                         xmlr.MoveToContent()
                     End If
 
-                ' Indentation arrives as Whitespace nodes, which fall through this Select, so only
-                ' real element text reaches s.
-                Case XmlNodeType.Text
+                ' A value of spaces alone arrives as a Whitespace node, as indentation does. Indentation
+                ' never stands just before the end of a timer, counter, var or value element.
+                Case XmlNodeType.Text, XmlNodeType.Whitespace
                     s = xmlr.Value
 
                 Case XmlNodeType.EndElement
