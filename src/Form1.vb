@@ -222,8 +222,8 @@ Public Class Form1
         Dim s As String = ""
         Dim idx As Integer
         Dim idy As Integer
-        Dim xcol As ArrayList = New ArrayList
-        Dim yrow As ArrayList = New ArrayList
+        Dim xindexes As ArrayList = New ArrayList
+        Dim yindexes As ArrayList = New ArrayList
         Dim zvalue As ArrayList = New ArrayList
         Dim lastvartype As Integer
         ' The loop is a flat state machine. The name, type and last text value set while reading a
@@ -248,14 +248,14 @@ Public Class Form1
                         Case "vector"
                             lastvartype = 35
                             transition = 1
-                            xcol.Clear()
-                            yrow.Clear()
+                            xindexes.Clear()
+                            yindexes.Clear()
                             zvalue.Clear()
                         Case "matrix"
                             lastvartype = 38
                             transition = 1
-                            xcol.Clear()
-                            yrow.Clear()
+                            xindexes.Clear()
+                            yindexes.Clear()
                             zvalue.Clear()
                         Case "value"
                             transition = 2
@@ -285,7 +285,7 @@ Public Class Form1
                             Select Case xmlr.Name
                                 Case "idx"
                                     ' "idx" for vectors and "r" for matrices share idx, and both
-                                    ' end up in xcol.
+                                    ' end up in xindexes.
                                     idx = Integer.Parse(xmlr.Value)
                                 Case "r"
                                     idx = Integer.Parse(xmlr.Value)
@@ -315,7 +315,7 @@ Public Class Form1
                         Case "vector"
                             ' cerca il massimo indice del vettore
                             Dim maxx As Integer = 0
-                            For Each xi As Object In xcol
+                            For Each xi As Object In xindexes
                                 If xi > maxx Then maxx = xi
                             Next
                             ' crea il vettore
@@ -323,7 +323,7 @@ Public Class Form1
                             For i As Integer = 0 To zvalue.Count - 1
                                 ' Converts the 1-based index from the file back to the 0-based
                                 ' array position.
-                                Dim x As Integer = xcol(i) - 1
+                                Dim x As Integer = xindexes(i) - 1
                                 v(x) = zvalue(i)
                             Next
                             variabili(varname) = v
@@ -333,17 +333,17 @@ Public Class Form1
                             Dim maxy As Integer = 0
                             ' This reuses the outer idx and idy variables. The next value element
                             ' sets them again before they are read.
-                            For Each idx In xcol
+                            For Each idx In xindexes
                                 If idx > maxx Then maxx = idx
                             Next
-                            For Each idy In yrow
+                            For Each idy In yindexes
                                 If idy > maxy Then maxy = idy
                             Next
                             ' crea la matrice bidimensionale
                             Dim m(maxx - 1, maxy - 1) As Object
                             For i As Integer = 0 To zvalue.Count - 1
-                                Dim x As Integer = xcol(i) - 1
-                                Dim y As Integer = yrow(i) - 1
+                                Dim x As Integer = xindexes(i) - 1
+                                Dim y As Integer = yindexes(i) - 1
                                 m(x, y) = zvalue(i)
                             Next
                             variabili(varname) = m
@@ -352,13 +352,13 @@ Public Class Form1
                             ' value elements only appear inside those.
                             If lastvartype = 35 Then
                                 ' elemento di un vettore
-                                xcol.Add(idx)
+                                xindexes.Add(idx)
                                 zvalue.Add(s)
                             End If
                             If lastvartype = 38 Then
                                 ' elemento di una matrice
-                                xcol.Add(idx)
-                                yrow.Add(idy)
+                                xindexes.Add(idx)
+                                yindexes.Add(idy)
                                 zvalue.Add(s)
                             End If
                         Case Else
