@@ -486,7 +486,7 @@ Public Class Form1
 
     Public Function GetVarSize(ByVal variable As Object) As Integer
         Dim dimensione_riga As Integer
-        Dim dimensione_colonna As Integer
+        Dim indice_colonna As Integer
         Dim dimensione_totale As Integer
         Dim colonne As Integer
         Dim righe As Integer
@@ -497,8 +497,8 @@ Public Class Form1
         righe = variable.Rows
         info_colonne = variable.GetColumnsInfo
         dimensione_riga = 0
-        For dimensione_colonna = 0 To colonne - 1
-            info_colonna = info_colonne(dimensione_colonna)
+        For indice_colonna = 0 To colonne - 1
+            info_colonna = info_colonne(indice_colonna)
             ' The first character of each column descriptor gives the column type. Unknown types
             ' add 0 bytes. Columns "A", "C" and "D" give 4 + 8 + 256 = 268 bytes per row, and 4
             ' rows give 1072.
