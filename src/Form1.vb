@@ -398,12 +398,12 @@ Public Class Form1
         For Each dev As Object In devices
             ' Devices that are not connected contribute nothing, so their values are never saved.
             If dev.Connected <> False Then
-                Dim groups As Object
+                Dim group As Object
                 ' Gruppi della sidac
-                For Each groups In dev
+                For Each group In dev
                     Dim conf As Object 'CollectionConf3
                     ' modules
-                    For Each conf In groups
+                    For Each conf In group
                         Dim var As Object  'variable
                         For Each var In conf
                             ' aggiunge il nome modulo alla chiave univoca
@@ -413,8 +413,8 @@ Public Class Form1
                             ' group "", module "M1" and variable "T" give "3.M1.T". Restore passes
                             ' this key directly to the server, so the format must stay stable.
                             vname = dev.Address.ToString & "."
-                            vname += groups.Name
-                            If groups.Name <> "" Then vname &= "."
+                            vname += group.Name
+                            If group.Name <> "" Then vname &= "."
                             vname &= conf.Name
                             If conf.Name <> "" Then vname &= "."
                             ' aggiunge il nome variabile alla chiave univoca
